@@ -55,22 +55,15 @@ End Namespace
 Namespace Scheduler
   Public Class clsJQuery
     Public Class jqTextBox
-      Private ReadOnly name, type, defaultText, page As String
-      Private ReadOnly size As Integer
-      Private ReadOnly submitOnChange As Boolean
+      Private ReadOnly html As String
 
       Public Sub New(name As String, type As String, defaultText As String, page As String, size As Integer, submitOnChange As Boolean)
-        Me.name = name
-        Me.type = type
-        Me.defaultText = defaultText
-        Me.page = page
-        Me.size = size
-        Me.submitOnChange = submitOnChange
+        html = "<form method='post' action='" & page & "'><input type='" & type.ToLower & "' name='" & name & "' id='" & name &
+          "' value='" & defaultText & "' size='" & size & "'" & If(submitOnChange, " onchange=""this.form.submit()""", "") & "></form>"
       End Sub
 
       Public Function Build() As String
-        Return "<form method='post' action='" & page & "'><input type='" & type.ToLower & "' name='" & name & "' id='" & name & "' value='" & defaultText & "' size='" & size & "'" &
-          If(submitOnChange, " onchange=""this.form.submit()""", "") & "></form>"
+        Return html
       End Function
     End Class
   End Class
