@@ -40,7 +40,7 @@ Module Util
   ''' Writes the thermostat's cached values to its devices.
   ''' </summary>
   Public Sub UpdateDevices(ByVal thermo As Thermostat)
-    For Each dev In Devices
+    For Each dev In Devices.ToArray()
       If dev.Value.Key Is thermo Then hs.SetDeviceValueByRef(dev.Key, CallByName(thermo, dev.Value.Value, CallType.Get))
     Next
   End Sub
