@@ -140,11 +140,12 @@ Public Class Thermostat
 
   Private _System As clsSystem
   ''' <summary>
-  ''' These getters dereference cached objects that are Nothing after a failed or empty fetch.
+  ''' Model and Name give Nothing after a failed or empty fetch; the state getters below dereference
+  ''' _State, which is Nothing then.
   ''' </summary>
   ReadOnly Property Model() As String
     Get
-      Return _Model.model
+      Return _Model?.model
     End Get
   End Property
   ReadOnly Property System() As clsSystem
@@ -160,11 +161,11 @@ Public Class Thermostat
 
   Property Name() As String
     Get
-      Return _Name.name
+      Return _Name?.name
     End Get
     Set(ByVal value As String)
       If SetValue("name", value, "/sys/name") Then
-        _Name.name = value
+        _Name = New clsName With {.name = value}
       End If
     End Set
   End Property
@@ -352,9 +353,9 @@ Public Class Thermostat
     newStream.Write(buffer, 0, buffer.Length)
     newStream.Close()
 
-    Dim resp As WebResponse = req.GetResponse()
-    Dim sr As StreamReader = New StreamReader(resp.GetResponseStream())
-    Return sr.ReadToEnd()
+    Using resp As WebResponse = req.GetResponse(), sr As StreamReader = New StreamReader(resp.GetResponseStream())
+      Return sr.ReadToEnd()
+    End Using
 
   End Function
 

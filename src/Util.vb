@@ -20,14 +20,15 @@ Module Util
 
   ''' <summary>
   ''' Creates one device in the host for each property shown, set to the thermostat's value. False when
-  ''' the host gives no device.
+  ''' the host gives no device. A thermostat that gave no state throws before any device is made.
   ''' </summary>
   Public Function BuildThermostat(ByVal thermo As Thermostat) As Boolean
     For Each prop As String In DeviceProperties
+      Dim value As Object = CallByName(thermo, prop, CallType.Get)
       Dim ref As Integer = hs.NewDeviceRef(thermo.Name & " " & prop)
       If ref < 1 Then Return False
       Devices(ref) = New KeyValuePair(Of Thermostat, String)(thermo, prop)
-      hs.SetDeviceValueByRef(ref, CallByName(thermo, prop, CallType.Get))
+      hs.SetDeviceValueByRef(ref, value)
     Next
     Return True
   End Function

@@ -169,7 +169,18 @@ Public Class ThermostatTests
   End Sub
 
   <Fact>
-  Sub AnAddressWhereNothingListensLeavesItNotResponding()
-    Assert.True(New Thermostat("127.0.0.1:1").NotRepsonding)
+  Sub AnAddressWhereNothingListensLeavesItNotRespondingWithNoModelOrName()
+    Dim t As New Thermostat("127.0.0.1:18083")
+    Assert.True(t.NotRepsonding)
+    Assert.Null(t.Model)
+    Assert.Null(t.Name)
+    Dim device As New ThermostatDevice
+    device.Start("127.0.0.1:18083")
+    Try
+      t.Name = "Hall"
+      Assert.Equal("Hall", t.Name)
+    Finally
+      device.Stop()
+    End Try
   End Sub
 End Class
