@@ -9,9 +9,6 @@ Imports System.ComponentModel
 Imports HomeSeerAPI
 
 Imports Scheduler
-Imports Scheduler.clsMyEvent
-Imports Scheduler.clsEvents
-Imports Scheduler.clsHSInterfaceWPF
 ''' <summary>
 ''' One thermostat at a given address. Holds the last JSON read from it; setters change the cached
 ''' value only when the device's reply contains "success".
