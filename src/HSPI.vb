@@ -53,7 +53,7 @@ Public Class HSPI
       Thread.Sleep(30000)
       For Each thermo As Thermostat In Thermostats.ToArray()
         thermo.Update()
-        If Not thermo.NotRepsonding Then UpdateDevices(thermo)
+        If Not thermo.NotResponding Then UpdateDevices(thermo)
       Next
     Loop
   End Sub

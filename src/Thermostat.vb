@@ -63,7 +63,7 @@ Public Class Thermostat
   ''' Set when any fetch gives up after its retries; cleared at the start of each Update.
   ''' </summary>
   Private _NotResponding As Boolean
-  ReadOnly Property NotRepsonding() As Boolean
+  ReadOnly Property NotResponding() As Boolean
     Get
       Return _NotResponding
     End Get

@@ -171,7 +171,7 @@ Public Class ThermostatTests
   <Fact>
   Sub AnAddressWhereNothingListensLeavesItNotRespondingWithNoModelOrName()
     Dim t As New Thermostat("127.0.0.1:18083")
-    Assert.True(t.NotRepsonding)
+    Assert.True(t.NotResponding)
     Assert.Null(t.Model)
     Assert.Null(t.Name)
     Dim device As New ThermostatDevice
