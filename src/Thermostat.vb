@@ -362,13 +362,13 @@ End Class
 ''' </summary>
 Public Class TimeoutWebClient
   Inherits WebClient
-  Private mTimeout As String
+  Private mTimeout As Integer
   Public Property Timeout() As Integer
     Get
-      Return CInt(mTimeout)
+      Return mTimeout
     End Get
     Set(ByVal Value As Integer)
-      mTimeout = CStr(Value)
+      mTimeout = Value
     End Set
   End Property
   Public Sub New()
