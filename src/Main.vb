@@ -91,7 +91,6 @@ Module Main
       Exit Do
     Loop
     Try
-      callback = callback
       hs = host
       plugin.OurInstanceFriendlyName = Instance
 
