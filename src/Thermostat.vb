@@ -323,7 +323,7 @@ Public Class Thermostat
         Continue While
       End Try
       ' An empty body returns Nothing without marking the device as not responding.
-      If Not Util.StringIsNullOrEmpty(json) Then
+      If Not String.IsNullOrEmpty(json) Then
 
         Return jss.Deserialize(Of T)(json)
       Else

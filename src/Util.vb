@@ -14,10 +14,6 @@ Module Util
   Public Devices As New Dictionary(Of Integer, KeyValuePair(Of Thermostat, String))
   Private ReadOnly DeviceProperties() As String = {"Temperature", "ThermostatMode", "FanMode", "HoldState", "TargetHeat", "TargetCool", "ThermostatState", "FanState", "TemporaryOverride"}
 
-  Public Function StringIsNullOrEmpty(ByVal s As String) As Boolean
-    Return String.IsNullOrEmpty(s)
-  End Function
-
   ''' <summary>
   ''' Creates one device in the host for each property shown, set to the thermostat's value. False when
   ''' the host gives no device. A thermostat that gave no state throws before any device is made.
