@@ -81,14 +81,10 @@ Public Class Thermostat
   ''' </summary>
   Public Class clsName
     Property name() As String
-    Public Sub New()
-    End Sub
   End Class
 
   Private Class clsModel
     Property model() As String
-    Public Sub New()
-    End Sub
   End Class
 
   Public Class clsSystem
@@ -97,8 +93,6 @@ Public Class Thermostat
 
     Property fw_version() As String
     Property wlan_fw_version() As String
-    Public Sub New()
-    End Sub
   End Class
 
   Public Class clsTime
@@ -106,8 +100,6 @@ Public Class Thermostat
     Property hour() As Integer
 
     Property minute() As Integer
-    Public Sub New()
-    End Sub
   End Class
 
   Public Class clsState
@@ -127,10 +119,6 @@ Public Class Thermostat
     Property fstate() As Integer
     Property time() As clsTime
     Property t_type_post() As Integer
-
-    Public Sub New()
-    End Sub
-
   End Class
 
 #End Region
