@@ -46,11 +46,6 @@ Public Class WebPage
             ' Note that this does nothing for graphic images linked to this plug-in as they
             ' are processed by a different handler in the system.
 
-            Dim parts As Collections.Specialized.NameValueCollection = Nothing
-            If (queryString <> "") Then
-                parts = System.Web.HttpUtility.ParseQueryString(queryString)
-            End If
-
             Me.AddHeader(Util.hs.GetPageHeader(pageName, "RadioThermostat", "", "", False, False, False, False, False))
 
             stb.Append(clsPageBuilder.DivStart("pluginpage", ""))
